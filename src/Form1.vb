@@ -95,7 +95,7 @@ Public Class Form1
         cp.Open()
         cp.Write(Write_Buffer, 0, Write_Buffer.Length)
         Thread.Sleep(200)
-        cp.Read(CHECKBuffer, 0, cp.BytesToRead)
+        If cp.BytesToRead > 0 Then cp.Read(CHECKBuffer, 0, cp.BytesToRead)
         cp.Close()
 
         ' CHECKBuffer starts zeroed, so a missing or late reply also lands in the unknown branch.
