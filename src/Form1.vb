@@ -73,7 +73,11 @@ Public Class Form1
         Return 0
     End Function
     Public Function checkParameters(ByVal port As String) As Byte
+        ' The refresh would select the first port again: the port selected before it is kept, so a C51
+        ' found by an earlier probe stays selected.
+        Dim selectedPort As Object = CommSelect.SelectedItem
         CommSelect.DataSource = SerialPort.GetPortNames
+        If selectedPort IsNot Nothing Then CommSelect.SelectedItem = selectedPort
 
         Dim BAUDRATE As Integer = 19200
         Dim listports() As String = SerialPort.GetPortNames
@@ -248,7 +252,8 @@ Public Class Form1
         CommSelect.DataSource = SerialPort.GetPortNames
 
         ' A fresh COMPort starts with empty lists, so its first tick probes every present port
-        ' again.
+        ' again. The old one stops, so no port is reported twice.
+        port.COMTimer.Enabled = False
         port = New COMPortUtils.COMPort()
 
         port.checkFunction = AddressOf checkParameters
