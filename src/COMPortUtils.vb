@@ -29,9 +29,9 @@ Public Module COMPortUtils
 
 
         ''' <summary>
-        ''' Changes are found by comparing counts. The add pass runs only when more ports exist than
-        ''' are listed, and the remove pass only when fewer. The outer loop repeats until both
-        ''' counts match.
+        ''' The add pass runs when a present port is not listed, so a port that goes while another
+        ''' comes is found too. The list then holds every present port, and the remove pass runs when
+        ''' it holds more. The outer loop repeats until both counts match.
         ''' </summary>
         Public Sub SearchPorts()
 
@@ -42,7 +42,7 @@ Public Module COMPortUtils
                 'ADD NEW device/Port
                 comPortsArray = SerialPort.GetPortNames 'get list of comports
 
-                If (COMPortList.Count < comPortsArray.Length) Then     'if new com port is found!!
+                If comPortsArray.Any(Function(p) Not COMPortList.Contains(p)) Then     'if new com port is found!!
                     i = 0
                     Dim j As Integer = comPortsArray.Length - 1
                     Do While i <= j

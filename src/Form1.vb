@@ -96,19 +96,25 @@ Public Class Form1
         Write_Buffer(1) = &H1
         Write_Buffer(2) = NuttigeGetallen.CRC_CALC(Write_Buffer)
 
-        cp.Open()
-        cp.Write(Write_Buffer, 0, Write_Buffer.Length)
-        Thread.Sleep(200)
-        If cp.BytesToRead > 0 Then cp.Read(CHECKBuffer, 0, cp.BytesToRead)
-        cp.Close()
+        Try
+            cp.Open()
+            cp.Write(Write_Buffer, 0, Write_Buffer.Length)
+            Thread.Sleep(200)
+            If cp.BytesToRead > 0 Then cp.Read(CHECKBuffer, 0, Math.Min(cp.BytesToRead, CHECKBuffer.Length))
+        Catch ex As Exception
+        Finally
+            cp.Close()
+        End Try
 
-        ' CHECKBuffer starts zeroed, so a missing or late reply also lands in the unknown branch.
+        ' CHECKBuffer starts zeroed, so a missing or late reply, or a port that cannot be opened,
+        ' also lands in the unknown branch.
         If CHECKBuffer(0) = &H43 Then
             Txtvalues.AppendText(port & " is C51" & vbNewLine)
             CommSelect.SelectedItem = port
 
         Else
             Txtvalues.AppendText(port & " is unknown device" & vbNewLine)
+            Return 1
         End If
 
         Return 0
@@ -144,13 +150,16 @@ Public Class Form1
 
 
             cp.ReadTimeout = 5000
-            cp.Open()
-            cp.Write(GETLOG_Buffer, 0, GETLOG_Buffer.Length)
-            Thread.Sleep(1000)
-            ' Only bytes received within the 1 s wait are read, and the rest of Read_Buffer stays
-            ' 0.
-            cp.Read(Read_Buffer, 0, cp.BytesToRead)
-            cp.Close()
+            Try
+                cp.Open()
+                cp.Write(GETLOG_Buffer, 0, GETLOG_Buffer.Length)
+                Thread.Sleep(1000)
+                ' Only bytes received within the 1 s wait are read, and the rest of Read_Buffer stays
+                ' 0.
+                cp.Read(Read_Buffer, 0, cp.BytesToRead)
+            Finally
+                cp.Close()
+            End Try
 
             If (Read_Buffer(0) = &H2) And (Read_Buffer(1) = &H43) Then  'header valid
 
@@ -215,7 +224,7 @@ Public Class Form1
                     If PC51EstoredData.checksum = NuttigeGetallen.CRC_CALC(channelCRCsarray) Then 'CRC correct dan verdelen naar PC51EstoredData
                         PC51EstoredData.value.number = NuttigeGetallen.AfrondenS(PC51EstoredData.value.number, array2(PC51EstoredData.value.measurementFormatIndex))
                         PC51EstoredData.value.temperature = NuttigeGetallen.AfrondenS(PC51EstoredData.value.temperature, 0.1)
-                        Txtvalues.AppendText("  " & Format(PC51EstoredData.value.number, "####0.#").ToString & "  " & array(PC51EstoredData.value.measurementFormatIndex) & " " & PC51EstoredData.value.temperature.ToString & " °C")
+                        Txtvalues.AppendText("  " & Format(PC51EstoredData.value.number, "####0.###").ToString & "  " & array(PC51EstoredData.value.measurementFormatIndex) & " " & PC51EstoredData.value.temperature.ToString & " °C")
                     End If
 
                     Txtvalues.AppendText(vbNewLine)
@@ -236,9 +245,9 @@ Public Class Form1
                 writer.Close()
             End If
         Catch ex As Exception
-            ' Any exception in the block ends here with this message, whether from opening the
-            ' port, indexing the reply or writing the file.
-            MessageBox.Show("No com port selected", "Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            ' Any exception in the block ends here, whether from opening the port, indexing the reply
+            ' or writing the file. With a port selected, the message is the exception's own.
+            MessageBox.Show(If(CommSelect.SelectedItem Is Nothing, "No com port selected", ex.Message), "Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End Try
 
     End Sub

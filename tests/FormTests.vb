@@ -74,13 +74,15 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Sub Probe_NamesAndSelectsTheC51_AndASilentPortUnknown()
+    Sub Probe_NamesAndSelectsTheC51_AndASilentOrLongReplyPortUnknown()
         Attach("/dev/ttyUSB11", "0;1;20")
         Attach("/dev/ttyUSB12")
+        devices.Add(Process.Start("socat", "PTY,link=/dev/ttyUSB16,rawer SYSTEM:'head -c 4 >/dev/null; printf 123456; sleep 60'"))
         Using f As New Form1
             f.Show()
             Assert.True(Probed(f, "/dev/ttyUSB11 is C51" & vbNewLine), f.Txtvalues.Text)
             Assert.True(Probed(f, "/dev/ttyUSB12 is unknown device" & vbNewLine), f.Txtvalues.Text)
+            Assert.True(Probed(f, "/dev/ttyUSB16 is unknown device" & vbNewLine), f.Txtvalues.Text)
             Assert.Equal("/dev/ttyUSB11", f.CommSelect.SelectedItem)
         End Using
     End Sub
@@ -115,7 +117,7 @@ Public Class FormTests
 
     <Fact>
     Sub ReadLog_ShowsEachRecordRoundedByItsStep_AndSavesTheText()
-        Attach("/dev/ttyUSB15", "0;-123.45;21.34", "7;1413.4;25", "44;6.9;22.6;0")
+        Attach("/dev/ttyUSB15", "0;-123.45;21.34", "7;1413.4;25", "44;6.9;22.6;0", "11;8.2544;19.4")
         Dim saved As String = IO.Path.GetTempPath() & Guid.NewGuid().ToString() & ".csv"
         Using f As New Form1
             f.Show()
@@ -126,7 +128,7 @@ Public Class FormTests
                              AllControls(dialog).OfType(Of Button).First(Function(b) b.Text = "Save").PerformClick()
                          End Sub)
             f.BtnReadlog.PerformClick()
-            Assert.Equal({"1  -123.5  mV 21.3 °C", "2  1413  µS/cm 25 °C", "3", "4  0  mV 0 °C"}, f.Txtvalues.Lines.Take(4))
+            Assert.Equal({"1  -123.5  mV 21.3 °C", "2  1413  µS/cm 25 °C", "3", "4  8.254  mg/l 19.4 °C", "5  0  mV 0 °C"}, f.Txtvalues.Lines.Take(5))
             Assert.Equal(51, f.Txtvalues.Lines.Length)
             Assert.Equal(f.Txtvalues.Text & Environment.NewLine, IO.File.ReadAllText(saved))
         End Using
