@@ -77,12 +77,12 @@ Public Class FormTests
     Sub Probe_NamesAndSelectsTheC51_AndASilentOrLongReplyPortUnknown()
         Attach("/dev/ttyUSB11", "0;1;20")
         Attach("/dev/ttyUSB12")
-        devices.Add(Process.Start("socat", "PTY,link=/dev/ttyUSB16,rawer SYSTEM:'head -c 4 >/dev/null; printf 123456; sleep 60'"))
+        devices.Add(Process.Start("socat", "PTY,link=/dev/ttyUSB18,rawer SYSTEM:'head -c 4 >/dev/null; printf 123456; sleep 60'"))
         Using f As New Form1
             f.Show()
             Assert.True(Probed(f, "/dev/ttyUSB11 is C51" & vbNewLine), f.Txtvalues.Text)
             Assert.True(Probed(f, "/dev/ttyUSB12 is unknown device" & vbNewLine), f.Txtvalues.Text)
-            Assert.True(Probed(f, "/dev/ttyUSB16 is unknown device" & vbNewLine), f.Txtvalues.Text)
+            Assert.True(Probed(f, "/dev/ttyUSB18 is unknown device" & vbNewLine), f.Txtvalues.Text)
             Assert.Equal("/dev/ttyUSB11", f.CommSelect.SelectedItem)
         End Using
     End Sub
