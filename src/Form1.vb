@@ -35,13 +35,13 @@ Public Class Form1
     '0.01 resolutie voor PPM values
     '0.001 resolutie voor µg/l values
     '0.1 resolutie for the pH-values
-    Private array() As String = {"mV", "mV", "%O₂", "%O₂", "µS/cm", "µS/cm", "µS/cm", "µS/cm", "mS/cm", "mS/cm", "mS/cm", "mg/l", "mg/l", "mg/l", "mg/l", " g/l", " g/l", " g/l", "Mê.cm", "Mê.cm", "kê.cm", "kê.cm", "kê.cm", "ê.cm ", "ê.cm ", " SAL", "ng/l", "ng/l", "ng/l", "µg/l", "µg/l", "µg/l", "mg/l", "mg/l", "mg/l", " g/l", " g/l", " g/l", "°C", "K", "F", "hPa", "pH", "pH", "pH", "ppmO₂", "ppmO₂", "ppmCl", "ppmCl"}
+    Private measurementUnits() As String = {"mV", "mV", "%O₂", "%O₂", "µS/cm", "µS/cm", "µS/cm", "µS/cm", "mS/cm", "mS/cm", "mS/cm", "mg/l", "mg/l", "mg/l", "mg/l", " g/l", " g/l", " g/l", "Mê.cm", "Mê.cm", "kê.cm", "kê.cm", "kê.cm", "ê.cm ", "ê.cm ", " SAL", "ng/l", "ng/l", "ng/l", "µg/l", "µg/l", "µg/l", "mg/l", "mg/l", "mg/l", " g/l", " g/l", " g/l", "°C", "K", "F", "hPa", "pH", "pH", "pH", "ppmO₂", "ppmO₂", "ppmCl", "ppmCl"}
     ''' <summary>
-    ''' These are parallel tables indexed by measurementFormatIndex: array holds the unit text and
-    ''' array2 the rounding step. Both have 49 entries, so an index above 48 throws and ends in the
-    ''' catch of BtnReadlog_Click.
+    ''' These are parallel tables indexed by measurementFormatIndex: measurementUnits holds the unit
+    ''' text and measurementResolutions the rounding step. Both have 49 entries, so an index above 48
+    ''' throws and ends in the catch of BtnReadlog_Click.
     ''' </summary>
-    Private array2() As Single = {0.1, 1, 0.1, 1, 0.001, 0.01, 0.1, 1, 0.01, 0.1, 1, 0.001, 0.01, 0.1, 1, 0.01, 0.1, 1, 0.1, 0.01, 1, 0.1, 0.01, 1, 0.1, 0.1, 0.01, 0.1, 1, 0.01, 0.1, 1, 0.01, 0.1, 1, 0.01, 0.1, 1, 0.1, 0.1, 0.1, 1, 0.001, 0.01, 0.1, 0.01, 0.1, 0.01, 0.1}
+    Private measurementResolutions() As Single = {0.1, 1, 0.1, 1, 0.001, 0.01, 0.1, 1, 0.01, 0.1, 1, 0.001, 0.01, 0.1, 1, 0.01, 0.1, 1, 0.1, 0.01, 1, 0.1, 0.01, 1, 0.1, 0.1, 0.01, 0.1, 1, 0.01, 0.1, 1, 0.01, 0.1, 1, 0.01, 0.1, 1, 0.1, 0.1, 0.1, 1, 0.001, 0.01, 0.1, 0.01, 0.1, 0.01, 0.1}
 
 
     ''' <summary>
@@ -222,9 +222,9 @@ Public Class Form1
 
                     ' A record that fails its checksum shows only its number.
                     If PC51EstoredData.checksum = NuttigeGetallen.CRC_CALC(channelCRCsarray) Then 'CRC correct dan verdelen naar PC51EstoredData
-                        PC51EstoredData.value.number = NuttigeGetallen.AfrondenS(PC51EstoredData.value.number, array2(PC51EstoredData.value.measurementFormatIndex))
+                        PC51EstoredData.value.number = NuttigeGetallen.AfrondenS(PC51EstoredData.value.number, measurementResolutions(PC51EstoredData.value.measurementFormatIndex))
                         PC51EstoredData.value.temperature = NuttigeGetallen.AfrondenS(PC51EstoredData.value.temperature, 0.1)
-                        Txtvalues.AppendText("  " & Format(PC51EstoredData.value.number, "####0.###").ToString & "  " & array(PC51EstoredData.value.measurementFormatIndex) & " " & PC51EstoredData.value.temperature.ToString & " °C")
+                        Txtvalues.AppendText("  " & Format(PC51EstoredData.value.number, "####0.###").ToString & "  " & measurementUnits(PC51EstoredData.value.measurementFormatIndex) & " " & PC51EstoredData.value.temperature.ToString & " °C")
                     End If
 
                     Txtvalues.AppendText(vbNewLine)
