@@ -44,8 +44,7 @@ Public Module COMPortUtils
 
                 If comPortsArray.Any(Function(p) Not COMPortList.Contains(p)) Then     'if new com port is found!!
                     i = 0
-                    Dim j As Integer = comPortsArray.Length - 1
-                    Do While i <= j
+                    Do While i < comPortsArray.Length
                         If COMPortList.Contains(comPortsArray(i)) = False Then
                             COMPortList.Add(comPortsArray(i))
                             LastCOMPort = comPortsArray(i)

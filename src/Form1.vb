@@ -49,8 +49,6 @@ Public Class Form1
     ''' </summary>
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
-        Dim listports() As String = SerialPort.GetPortNames
-
         CommSelect.DataSource = SerialPort.GetPortNames
 
         port = New COMPortUtils.COMPort()
@@ -125,7 +123,6 @@ Public Class Form1
         Try
             Dim Savefiles As New SaveFileDialog
             Dim BAUDRATE As Integer = 19200
-            Dim commPortList() As String = SerialPort.GetPortNames
             Dim cp As New SerialPort(CommSelect.SelectedItem, BAUDRATE, Parity.None, 8, StopBits.One)
             ' Seven-byte request. The CRC in the last byte is computed while that byte is still 0.
             Dim GETLOG_Buffer(6) As Byte
@@ -224,7 +221,7 @@ Public Class Form1
                     If PC51EstoredData.checksum = NuttigeGetallen.CRC_CALC(channelCRCsarray) Then 'CRC correct dan verdelen naar PC51EstoredData
                         PC51EstoredData.value.number = NuttigeGetallen.AfrondenS(PC51EstoredData.value.number, measurementResolutions(PC51EstoredData.value.measurementFormatIndex))
                         PC51EstoredData.value.temperature = NuttigeGetallen.AfrondenS(PC51EstoredData.value.temperature, 0.1)
-                        Txtvalues.AppendText("  " & Format(PC51EstoredData.value.number, "####0.###").ToString & "  " & measurementUnits(PC51EstoredData.value.measurementFormatIndex) & " " & PC51EstoredData.value.temperature.ToString & " °C")
+                        Txtvalues.AppendText("  " & Format(PC51EstoredData.value.number, "####0.###") & "  " & measurementUnits(PC51EstoredData.value.measurementFormatIndex) & " " & PC51EstoredData.value.temperature.ToString & " °C")
                     End If
 
                     Txtvalues.AppendText(vbNewLine)
@@ -254,7 +251,6 @@ Public Class Form1
 
 
     Private Sub Btnscan_Click(sender As Object, e As EventArgs) Handles Btnscan.Click
-        Dim listports() As String = SerialPort.GetPortNames
 
         Txtvalues.Clear()
 
